@@ -1,0 +1,7 @@
+Public Class clsWebSocket
+
+End Class
+
+Friend Class WSHandler
+
+End Class

@@ -1,0 +1,227 @@
+Imports System.IO.Ports
+Imports System.Threading
+Imports System.Collections.Concurrent
+
+Module modMain
+
+    ''' <summary>
+    ''' The mode must be 1 to 4 before ports are listed. The port prompt repeats until at least one
+    ''' valid index is given.
+    ''' </summary>
+    Sub Main(args As String())
+        InstallHandler()
+        ShowWelcome()
+
+        'Request operational mode
+        Do
+            ModeGreeting()
+            mode = GetMode()
+        Loop Until mode >= 1 And mode <= 4
+
+
+        'Find available serial ports to use
+        port_list = GetSerialPorts()
+
+
+        'Select Arduino ports to use.
+        Do
+            ArduinoPort = SelectArduinoPorts()
+        Loop Until ArduinoPort.Count > 0
+
+
+        ' Only recording to the computer reads several detectors. The other modes use
+        ' SelectedPortNames(0) alone.
+        If mode <> 1 Then 'connot connect to the server and save to file quite yet
+            If ArduinoPort.Count > 1 Then
+                Console.WriteLine("--- Error ---")
+                Console.WriteLine("You selected multiple detectors.")
+                Console.WriteLine("This options is only compatible when recording to the computer.")
+                Console.WriteLine("Exiting...")
+                Exit Sub
+            End If
+        End If
+
+        If ArduinoPort.Count = 1 Then
+            Console.WriteLine(vbCrLf & "The selected port is:")
+        Else
+            Console.WriteLine(vbCrLf & "The selected ports are: ")
+        End If
+
+        For i As Integer = 0 To ArduinoPort.Count - 1
+            ' Indices are 1-based, so subtract one to index port_list.
+            Dim selected_port_name As String = port_list(ArduinoPort(i) - 1)
+            SelectedPortNames.Add(selected_port_name)
+
+            Console.Write(vbTab & "[" & (i + 1).ToString & "] " & selected_port_name)
+
+        Next
+        Console.Write(vbCrLf)
+
+        Select Case mode
+            Case 1 'Record to computer
+
+                ProcessMode_1()
+
+            Case 2 'Copy data from SD card to computer
+
+                ProcessMode_2()
+
+
+            Case 3 'Remove data from SD card
+
+
+                ProcessMode_3()
+
+
+            Case 4 'Connect to server
+
+
+                ProcessMode_4()
+
+
+        End Select
+
+
+    End Sub
+
+    ''' <summary>
+    ''' The handler is registered only on Windows NT. Each mode adds its own handler on every
+    ''' platform.
+    ''' </summary>
+    Sub InstallHandler()
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            AddHandler Console.CancelKeyPress, New ConsoleCancelEventHandler(AddressOf Handler)
+        End If
+    End Sub
+
+
+    Sub Handler(sender As Object, args As Object)
+        Console.WriteLine("You pressed Ctrl+C!")
+        Console.WriteLine("Main.Handler()")
+        QuitProgram()
+    End Sub
+
+    Sub signal_handler(signal As ConsoleSpecialKey, frame As ConsoleCancelEventArgs)
+        Console.WriteLine("You pressed Ctrl+C!")
+        Console.WriteLine("Main.signal_handler()")
+        QuitProgram()
+    End Sub
+
+    ''' <summary>
+    ''' Indexing from 0 to Count-1 relies on the keys being added as consecutive counts. The process
+    ''' exits with code 1.
+    ''' </summary>
+    Sub QuitProgram()
+        If IsNothing(ComPort) = False Then
+            ComPort.Close()
+        End If
+
+        For i As Integer = 0 To DetectorPorts.Count - 1
+            If IsNothing(DetectorPorts(i)) = False Then
+                DetectorPorts(i).Close()
+            End If
+        Next
+        Environment.Exit(1)
+    End Sub
+
+    ''' <summary>
+    ''' Drains the queue and passes each item to every client whose sending flag is true. The calls
+    ''' are late-bound, so each client must expose sending and WriteMessage.
+    ''' </summary>
+    Sub checkQueue()
+        Dim tmp As Object = Nothing
+        Dim con As Object
+        Do While queue.TryDequeue(tmp)
+            For Each con In clients
+                If CBool(con.sending) = True Then
+                    con.WriteMessage(tmp)
+                End If
+            Next
+        Loop
+    End Sub
+
+
+    ''' <summary>
+    ''' Serial settings are the same as in the modes: 9600 baud, 8 data bits, no parity, one stop
+    ''' bit. The port is created here but not opened.
+    ''' </summary>
+    Class DataCollectionProcess
+        Dim queue As Queue(Of Object)
+        Dim comport As SerialPort
+
+        Public Sub New(queue As Queue(Of Object))
+            Me.queue = queue
+            comport = New SerialPort(SelectedPortNames(0))
+            comport.BaudRate = 9600
+            comport.DataBits = 8
+            comport.Parity = 0
+            comport.StopBits = 1
+        End Sub
+
+
+        Public Sub Close()
+            comport.Close()
+        End Sub
+
+
+        ''' <summary>
+        ''' Draws an exponentially distributed waiting time with mean 1/rate. Rnd() is below 1, so
+        ''' the log argument is never zero. Example: rate 2 and Rnd() = 0.5 give ln 2 / 2, about
+        ''' 0.35.
+        ''' </summary>
+        Public Function NextTime(rate As Double) As Double
+            Return -Math.Log(1.0D - CDbl(Rnd())) / (rate)
+        End Function
+
+    End Class
+
+    Sub Console_CancelKeyPress(sender As Object, e As ConsoleCancelEventArgs)
+        ' Setting Cancel stops Ctrl+C from ending the process, so the removal in mode 3 keeps
+        ' running.
+        e.Cancel = True
+    End Sub
+
+    Private Sub ProcessMode_4()
+
+    End Sub
+
+
+    Private Sub RUN()
+
+        Dim thread As New Thread(AddressOf RUN)
+        thread.Start()
+
+        Do Until BreakReading = True
+            Dim data As String = ComPort.ReadLine()
+            queue.Enqueue(DateTime.Now.ToString & " " & data)
+        Loop
+
+    End Sub
+
+    ''' <summary>
+    ''' A ConcurrentQueue lets one thread enqueue while another dequeues. RUN never returns normally
+    ''' and ends only if ReadLine throws.
+    ''' </summary>
+    Private Class Background
+        Public comport As SerialPort
+        Public queue As ConcurrentQueue(Of String)
+
+        Public Sub New()
+            queue = New ConcurrentQueue(Of String)
+        End Sub
+
+        Public Sub RUN()
+            Console.WriteLine("Running...")
+            Do
+                Dim data As String = comport.ReadLine
+                queue.Enqueue(DateTime.Now.ToString & " " & data)
+            Loop
+
+        End Sub
+
+
+
+    End Class
+
+
+End Module
