@@ -3,8 +3,6 @@ Imports System.Threading
 
 Module modMode_1
 
-    Private DetectorPorts As New Dictionary(Of Integer, SerialPort)
-
     ''' <summary>
     ''' Opens every selected port, reads each detector's header, then logs lines from all the ports
     ''' into one file until the process ends. Only the last port's five header lines reach the file.
