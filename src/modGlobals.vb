@@ -13,7 +13,7 @@ Module modGlobals
     Friend clients As List(Of Object) = New List(Of Object)
 
     'FIFO-List
-    Friend queue As Queue(Of Object) = New Queue(Of Object)
+    Friend queue As System.Collections.Concurrent.ConcurrentQueue(Of Object) = New System.Collections.Concurrent.ConcurrentQueue(Of Object)
 
     'Used to determine when to stop reading
     Friend BreakReading As Boolean = False

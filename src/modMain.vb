@@ -181,20 +181,57 @@ Module modMain
         e.Cancel = True
     End Sub
 
+    ''' <summary>
+    ''' Serves the detector's lines to the pages that connect to ws://localhost:9090/. Clients are
+    ''' accepted on this thread only, so checkQueue never sees the list change.
+    ''' </summary>
     Private Sub ProcessMode_4()
+        Try
+            AddHandler Console.CancelKeyPress, New ConsoleCancelEventHandler(AddressOf signal_handler)
 
+            ComPort = New SerialPort(SelectedPortNames(0)) 'stores the id name of the serial used
+            ComPort.BaudRate = 9600
+            ComPort.DataBits = 8
+            ComPort.Parity = 0
+            ComPort.StopBits = 1
+            ComPort.Open()
+
+            Dim listener As New System.Net.HttpListener()
+            listener.Prefixes.Add("http://localhost:9090/")
+            listener.Start()
+            Console.WriteLine("Page connects to: ws://localhost:9090/")
+
+            Dim thread As New Thread(AddressOf RUN)
+            thread.Start()
+
+            Dim request As Task(Of System.Net.HttpListenerContext) = listener.GetContextAsync()
+            Do Until BreakReading = True
+                If request.IsCompleted Then
+                    clients.Add(New clsWebSocket(request.Result.AcceptWebSocketAsync(Nothing).Result.WebSocket))
+                    request = listener.GetContextAsync()
+                End If
+                checkQueue()
+                Threading.Thread.Sleep(10)
+            Loop
+
+        Catch ex As Exception
+            Console.WriteLine("modMain.ProcessMode_4() Error: " & ex.Message & vbCrLf & ex.StackTrace)
+        End Try
     End Sub
 
 
+    ''' <summary>
+    ''' Ends quietly when QuitProgram closes the port under ReadLine.
+    ''' </summary>
     Private Sub RUN()
 
-        Dim thread As New Thread(AddressOf RUN)
-        thread.Start()
-
-        Do Until BreakReading = True
-            Dim data As String = ComPort.ReadLine()
-            queue.Enqueue(DateTime.Now.ToString & " " & data)
-        Loop
+        Try
+            Do Until BreakReading = True
+                Dim data As String = ComPort.ReadLine()
+                queue.Enqueue(DateTime.Now.ToString & " " & data)
+            Loop
+        Catch ex As ObjectDisposedException
+        End Try
 
     End Sub
 
