@@ -77,6 +77,7 @@ Public Class ProgramTests
             Process.Start("kill", {"-INT", program.Id.ToString}).WaitForExit()
         End If
         Assert.True(program.WaitForExit(60000), "the program did not end")
+        ' Without a timeout it also waits for the last printed lines to arrive.
         program.WaitForExit()
         Return program.ExitCode
     End Function
