@@ -100,13 +100,14 @@ Module modMode_1
                 Console.WriteLine(vbCrLf & "-- Detector Names --")
                 For i As Integer = 0 To DeviceNames.Count - 1
                     Console.WriteLine(DeviceNames(i))
-                    ' A name containing ÿ or ? triggers the naming warning.
+                    ' A name containing ÿ or ? triggers the naming warning and ends the mode.
                     If DeviceNames(i).Contains("ÿ"c) Or DeviceNames(i).Contains("?") Then
                         Console.WriteLine("--- Error ---")
                         Console.WriteLine("You should name your CosmicWatch Detector first.")
                         Console.WriteLine("Simply change the DetName variable in the Naming.ino script,")
                         Console.WriteLine("and upload the code to your Arduino.")
                         Console.WriteLine("Exiting ...")
+                        Exit Sub
                     End If
                 Next
 

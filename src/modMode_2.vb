@@ -77,10 +77,11 @@ Module modMode_2
                     ElseIf cmd.Contains("EOF") Then
                         If IsNothing(sw) = False Then
                             sw.Close()
+                            sw = Nothing
                         End If
                     Else
-                        ' Lines that arrive before the first "opening:" marker have no file and
-                        ' are dropped.
+                        ' Lines that arrive outside a file, before its "opening:" marker or after
+                        ' its "EOF", have no file and are dropped.
                         If IsNothing(sw) = False Then
                             sw.WriteLine(cmd)
                         End If
@@ -101,6 +102,9 @@ Module modMode_2
 
 
         Catch ex As Exception
+            If IsNothing(sw) = False Then
+                sw.Close()
+            End If
             Console.WriteLine("modMode_2.ProcessMode_2() Error: " & ex.Message & vbCrLf & ex.StackTrace)
         End Try
 

@@ -133,6 +133,7 @@ Public Class ProgramTests
     Sub Mode2CopiesTheCardsFiles()
         File.WriteAllLines(Path.Combine(card, "run1.txt"), {"first 1", "first 2"})
         File.WriteAllLines(Path.Combine(card, "run2.txt"), {"second 1"})
+        ' The stand-in sends a blank line after each file, so run2.txt follows a line outside any file.
         StartDetector(Port0, "--sd", card)
         StartProgram("2" & vbLf & "1" & vbLf & "copied" & vbLf)
         Assert.Equal(0, Finish())

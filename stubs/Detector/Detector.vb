@@ -2,7 +2,8 @@
 ' serial protocol on standard input and output, lines ending in CR LF, and exits when its input
 ' ends. stubs/detector.sh joins it to a pseudo-terminal. The event values are drawn at random.
 '   (no option)    the plain sketch: five header lines, "Device ID: NAME", then event lines
-'   --sd DIR       the SD-card sketch, DIR playing the card: waits for "read", "remove" or "write"
+'   --sd DIR       the SD-card sketch, DIR playing the card: waits for "read", "remove" or "write";
+'                  a blank line follows each file that it reads out
 '   --sd-failed    the SD-card sketch with no card, then as the plain sketch
 '   --name NAME    the device name
 Module Detector
@@ -48,6 +49,7 @@ Module Detector
                         Send(line)
                     Next
                     Send("EOF")
+                    Send("")
                 Next
                 Send("Done")
             ElseIf command = "remove" Then
