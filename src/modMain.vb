@@ -154,8 +154,8 @@ Module modMain
             comport = New SerialPort(SelectedPortNames(0))
             comport.BaudRate = 9600
             comport.DataBits = 8
-            comport.Parity = 0
-            comport.StopBits = 1
+            comport.Parity = Parity.None
+            comport.StopBits = StopBits.One
         End Sub
 
 
@@ -192,8 +192,8 @@ Module modMain
             ComPort = New SerialPort(SelectedPortNames(0)) 'stores the id name of the serial used
             ComPort.BaudRate = 9600
             ComPort.DataBits = 8
-            ComPort.Parity = 0
-            ComPort.StopBits = 1
+            ComPort.Parity = Parity.None
+            ComPort.StopBits = StopBits.One
             ComPort.Open()
 
             Dim listener As New System.Net.HttpListener()

@@ -37,8 +37,8 @@ Module modMode_1
                 Dim ComPort As New SerialPort(SelectedPortNames(i))  'stores the id name of the serial used
                 ComPort.BaudRate = 9600
                 ComPort.DataBits = 8
-                ComPort.Parity = 0
-                ComPort.StopBits = 1
+                ComPort.Parity = Parity.None
+                ComPort.StopBits = StopBits.One
                 Thread.Sleep(1000)
 
                 ComPort.Open() 'Opens the serial port

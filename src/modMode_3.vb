@@ -18,8 +18,8 @@ Module modMode_3
             Dim ComPort As New SerialPort(SelectedPortNames(0)) 'stores the id name of the serial used
             ComPort.BaudRate = 9600
             ComPort.DataBits = 8
-            ComPort.Parity = 0
-            ComPort.StopBits = 1
+            ComPort.Parity = Parity.None
+            ComPort.StopBits = StopBits.One
             ComPort.Open()
 
             Dim card_status As String = ComPort.ReadLine.Trim
