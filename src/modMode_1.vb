@@ -49,7 +49,7 @@ Module modMode_1
                 If header1.Contains("SD initialization failed") Then
                     Console.WriteLine("...SDCard.ino detected.")
                     Console.WriteLine("...SDcard initialization failed.")
-                    Dim tmp As String = ComPort.ReadLine
+                    ComPort.ReadLine()
                     header1 = ComPort.ReadLine()
                 End If
 
@@ -58,11 +58,11 @@ Module modMode_1
                 If header1.Contains("CosmicWatchDetector") Then
                     Console.WriteLine("...SDCard.ino code detected.")
                     Console.WriteLine("...SDcard intialized correctly.")
-                    Dim tmp As String = ComPort.ReadLine
+                    ComPort.ReadLine()
 
 
                     ComPort.Write("write")
-                    tmp = ComPort.ReadLine
+                    ComPort.ReadLine()
                     header1 = ComPort.ReadLine()
                 End If
 
