@@ -133,7 +133,7 @@ Module modMode_1
                 ' Each port is read only when it has bytes waiting, so an idle detector is skipped
                 ' rather than waited on. Each line is stamped with local time and its detector
                 ' name, and "got-it" is sent back.
-                Do Until 1 = 2
+                Do
                     For i As Integer = 0 To ArduinoPort.Count - 1
                         If DetectorPorts(i).BytesToRead > 0 Then
                             Dim data As String = DetectorPorts(i).ReadLine().Trim()
