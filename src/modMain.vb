@@ -133,7 +133,7 @@ Module modMain
         Dim con As Object
         Do While queue.TryDequeue(tmp)
             For Each con In clients
-                If CBool(con.sending) = True Then
+                If con.sending = True Then
                     con.WriteMessage(tmp)
                 End If
             Next
@@ -170,7 +170,7 @@ Module modMain
         ''' 0.35.
         ''' </summary>
         Public Function NextTime(rate As Double) As Double
-            Return -Math.Log(1.0D - CDbl(Rnd())) / (rate)
+            Return -Math.Log(1.0 - Rnd()) / rate
         End Function
 
     End Class
