@@ -101,7 +101,7 @@ Module modMain
         QuitProgram()
     End Sub
 
-    Sub signal_handler(signal As ConsoleSpecialKey, frame As ConsoleCancelEventArgs)
+    Sub signal_handler(sender As Object, e As ConsoleCancelEventArgs)
         Console.WriteLine("You pressed Ctrl+C!")
         Console.WriteLine("Main.signal_handler()")
         QuitProgram()
